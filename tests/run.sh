@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Installs Mono where it is missing (as root), builds the library with its tests, and runs the
+# tests under Mono. The build is full each time: an incremental one does not see edits to the
+# files that src/My Project/Resources.resx links.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+if ! dpkg -s mono-complete >/dev/null 2>&1; then
+  apt-get update
+  DEBIAN_FRONTEND=noninteractive apt-get install -y mono-complete
+fi
+dotnet build --no-incremental tests/TalroZa.Tests.vbproj
+runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+mono "$runner" tests/bin/Debug/net48/TalroZa.Tests.dll
