@@ -231,37 +231,37 @@ Friend Class LogovanieDoSuboru
 
     'priprav adresár rok
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeRok Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("yyyy", CultureInfo.InvariantCulture))
     End If
 
     'priprav adresár mesiac
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeMesiac Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("MM", CultureInfo.InvariantCulture))
     End If
 
     'priprav adresár deň 
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeDen Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("dd", CultureInfo.InvariantCulture))
     End If
 
     'priprav adresár hodina
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeHodina Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("HH", CultureInfo.InvariantCulture))
     End If
 
     'priprav adresár minúta
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeMinuta Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("mm", CultureInfo.InvariantCulture))
     End If
 
     'priprav adresár sekunda 
     If urovenHierarchie >= E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeSekunda Then
-      sb.Append("\")
+      sb.Append(Path.DirectorySeparatorChar)
       sb.Append(dd.ToString("ss", CultureInfo.InvariantCulture))
     End If
 
@@ -296,7 +296,7 @@ Friend Class LogovanieDoSuboru
     'vytvor názov súboru
     Dim result As New StringBuilder()
     result.Append(fullDirName)
-    result.Append("\")
+    result.Append(Path.DirectorySeparatorChar)
     result.Append(dd.ToString(Me.FormatDatumuCasuVNazveSuboru, CultureInfo.InvariantCulture))
     result.Append(".")
     result.Append(Me.PriponaSuboruBezBodky)
@@ -322,7 +322,7 @@ Friend Class LogovanieDoSuboru
       ' With the timestamp, a Nothing prompt writes no bytes. Without it, the prompt is written as
       ' given, with no line end added.
       If flagVlozitAktualnyDatumCas Then
-        Dim dtProms As String = dd.ToString("yyyy-MM-ddTHH:mm:ss.fffZ", CultureInfo.InvariantCulture)
+        Dim dtProms As String = dd.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ", CultureInfo.InvariantCulture)
         ' CRLF is replaced before a lone CR, so CRLF becomes one LF and not two. "a" CRLF "b"
         ' gives two lines, each "timestamp<TAB>text" ending in CRLF.
         If Not IsNothing(prompt) Then prompt = prompt.Replace(vbCrLf, vbLf)
@@ -458,7 +458,7 @@ go_label_koniec_suboru:
 
     'over, či je to validný názov súboru
     If Not String.IsNullOrEmpty(fname) Then
-      Dim i As Integer = fname.LastIndexOf("\")
+      Dim i As Integer = fname.LastIndexOf(Path.DirectorySeparatorChar)
       If i >= 0 Then fname = fname.Substring(i + 1)
       If fname.EndsWith("." & Me.PriponaSuboruBezBodky, StringComparison.OrdinalIgnoreCase) Then
         fname = fname.Substring(0, fname.Length - ("." & Me.PriponaSuboruBezBodky).Length)
