@@ -380,7 +380,8 @@ Friend Class LogovanieDoSuboru
 
   ''' <summary>
   ''' Appends one element inside the root of the log file for datumCas and returns where its bytes
-  ''' sit. A new file gets "&lt;root&gt;element&lt;/root&gt;". Otherwise the element is written over
+  ''' sit. A new file gets "&lt;root&gt;element&lt;/root&gt;", and so does the end of a file with no
+  ''' "&lt;" in its last 50 bytes, whose bytes stay before it. Otherwise the element is written over
   ''' the last "&lt;" in the file, which is taken to start the closing root tag, and the bytes from
   ''' that "&lt;" onward are written again after it. start_pos and length are UTF-8 byte offsets, so
   ''' a reader can seek straight to the element.
@@ -396,8 +397,8 @@ Friend Class LogovanieDoSuboru
       If My.Computer.FileSystem.FileExists(fname) Then GoTo go_label_koniec_suboru
 
 go_label_novy_subor:
-      'vytvor súbor, ak neexistuje
-      Using f As New FileStream(fname, FileMode.CreateNew, FileAccess.Write)
+      'vytvor súbor, ak neexistuje, inak zapisuj za jeho obsah
+      Using f As New FileStream(fname, FileMode.Append, FileAccess.Write)
         Dim rootFistLine() As Byte = System.Text.Encoding.UTF8.GetBytes($"<{rootNameAkNeexistuje}>")
         f.Write(rootFistLine, 0, rootFistLine.Length)
         Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(outerXml)
@@ -443,7 +444,7 @@ go_label_koniec_suboru:
           End If
         Next
 
-        'začiatok elementu sa nenašiel, pokús sa súbor vytvoriť nanovo
+        'začiatok elementu sa nenašiel, zapíš root s elementom na koniec súboru
         GoTo go_label_novy_subor
 
       End Using

@@ -104,6 +104,12 @@ Public Class LogovanieDoSuboruTests
     Assert.Equal("<f>dva</f>", Encoding.UTF8.GetString(bajty, CInt(druhy.start_pos), CInt(druhy.length)))
     doc.Load(druhy.fname)
     Assert.Equal("<root><e>ž</e><f>dva</f></root>", doc.OuterXml)
+
+    ' A log with no "<" gets the root after what it holds, which stays.
+    _log.ZapisBinarneUdajeDoSuboru(Utc(2026, 3, 8), Encoding.UTF8.GetBytes("text"), False)
+    Dim treti = _log.ZapisElementNaKoniecXmlSuboru(Utc(2026, 3, 8), "root", "<g/>")
+    Assert.Equal("text<root><g/></root>", File.ReadAllText(treti.fname))
+    Assert.Equal(10L, treti.start_pos)
   End Sub
 
   <Fact>
