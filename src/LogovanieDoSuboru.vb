@@ -399,14 +399,14 @@ Friend Class LogovanieDoSuboru
 go_label_novy_subor:
       'vytvor súbor, ak neexistuje, inak zapisuj za jeho obsah
       Using f As New FileStream(fname, FileMode.Append, FileAccess.Write)
-        Dim rootFistLine() As Byte = System.Text.Encoding.UTF8.GetBytes($"<{rootNameAkNeexistuje}>")
-        f.Write(rootFistLine, 0, rootFistLine.Length)
+        Dim rootTag() As Byte = System.Text.Encoding.UTF8.GetBytes($"<{rootNameAkNeexistuje}>")
+        f.Write(rootTag, 0, rootTag.Length)
         Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(outerXml)
         result.start_pos = f.Position
         f.Write(data, 0, data.Length)
         result.length = f.Position - result.start_pos
-        rootFistLine = System.Text.Encoding.UTF8.GetBytes($"</{rootNameAkNeexistuje}>")
-        f.Write(rootFistLine, 0, rootFistLine.Length)
+        rootTag = System.Text.Encoding.UTF8.GetBytes($"</{rootNameAkNeexistuje}>")
+        f.Write(rootTag, 0, rootTag.Length)
       End Using
       Return result
 
@@ -490,7 +490,7 @@ go_label_koniec_suboru:
     'over platnosť dátumu
     If dd = DateTime.MinValue Or dd = DateTime.MaxValue Then Throw New ArgumentException("dd")
 
-go_lavel_0:
+go_label_0:
     'generuj názov súboru hľadaj v najnižšom adresári
     Dim fname As String = Me.GenerujNazovSuboru(dd, False)
     fname = fname.ToLower()
@@ -519,13 +519,13 @@ go_label_1:
         Catch excepX As Exception
           Throw New ApplicationException(excepX.Message & vbCrLf & fullDirName)
         End Try
-        GoTo go_lavel_0
+        GoTo go_label_0
       End If
 
     End If
 
     'nie je vo vnútri súbor, hľadaj vo vyšších stromoch
-go_leval_2:
+go_label_2:
 
     Dim aktualnaHierarchia As E_HIERARCHIA_ADRESAROV = Me.HierarchiaAdresarov
 
@@ -563,7 +563,7 @@ go_leval_2:
               Catch excepX As Exception
                 Throw New ApplicationException(excepX.Message & vbCrLf & subdirPredDel)
               End Try
-              GoTo go_leval_2
+              GoTo go_label_2
             End If
 
             aktualnaHierarchia = CType(aktualnaHierarchia + 1, E_HIERARCHIA_ADRESAROV)
@@ -592,7 +592,7 @@ go_leval_2:
     'over platnosť dátumu
     If dd = DateTime.MinValue Or dd = DateTime.MaxValue Then Throw New ArgumentException("dd")
 
-go_lavel_0:
+go_label_0:
     'generuj názov súboru hľadaj v najnižšom adresári
     Dim fname As String = Me.GenerujNazovSuboru(dd, False)
     fname = fname.ToLower()
@@ -618,13 +618,13 @@ go_label_1:
         Catch excepX As Exception
           Throw New ApplicationException(excepX.Message & vbCrLf & fullDirName)
         End Try
-        GoTo go_lavel_0
+        GoTo go_label_0
       End If
 
     End If
 
     'nie je vo vnútri súbor, hľadaj vo vyšších stromoch
-go_leval_2:
+go_label_2:
 
     Dim aktualnaHierarchia As E_HIERARCHIA_ADRESAROV = Me.HierarchiaAdresarov
 
@@ -660,7 +660,7 @@ go_leval_2:
               Catch excepX As Exception
                 Throw New ApplicationException(excepX.Message & vbCrLf & subdirNaslednikDel)
               End Try
-              GoTo go_leval_2
+              GoTo go_label_2
             End If
 
             aktualnaHierarchia = CType(aktualnaHierarchia + 1, E_HIERARCHIA_ADRESAROV)
@@ -750,13 +750,13 @@ go_leval_2:
 
         'nájdi bližší súbor
         Dim prevDate As DateTime = Me.ZistiDatumCasZoSuboru(prev).ToUniversalTime()
-        Dim nasibuzeDate As DateTime = Me.ZistiDatumCasZoSuboru(nasl).ToUniversalTime()
+        Dim naslDate As DateTime = Me.ZistiDatumCasZoSuboru(nasl).ToUniversalTime()
         ' Distances are counted in whole days. When both are equal, including two files on the
         ' same day, the next file wins.
         Dim prevDiff As Long = Math.Abs(DateDiff(DateInterval.Day, dd, prevDate))
-        Dim nasdiff As Long = Math.Abs(DateDiff(DateInterval.Day, dd, nasibuzeDate))
+        Dim naslDiff As Long = Math.Abs(DateDiff(DateInterval.Day, dd, naslDate))
 
-        If prevDiff < nasdiff Then
+        If prevDiff < naslDiff Then
           Return prev
         Else
           Return nasl

@@ -28,14 +28,14 @@ Module LokalizaciaBase
         XsdUtility.ValidujXmlVociXsd(xmlDoc, My.Resources.localisationXsd, True)
 
         Dim xmlRoot As XmlElement = xmlDoc.FirstChild
-        Dim xmlTeam As XmlElement
-        For Each xmlTeam In xmlRoot.ChildNodes
-            If IsNothing(xmlTeam) Then Continue For
-            If Not xmlTeam.Name = "t" Then Continue For
+        Dim xmlZaznam As XmlElement
+        For Each xmlZaznam In xmlRoot.ChildNodes
+            If IsNothing(xmlZaznam) Then Continue For
+            If Not xmlZaznam.Name = "t" Then Continue For
 
             Dim preklady As New Dictionary(Of String, String)
             Dim xElement As XmlElement
-            For Each xElement In xmlTeam.ChildNodes
+            For Each xElement In xmlZaznam.ChildNodes
                 Dim nazovJazykaIso3 As String = xElement.Name
                 preklady.Add(nazovJazykaIso3, xElement.InnerText)
                 If Not PodporovaneJazykyPrekladovVLokalizacnomSuboreIso3.Contains(nazovJazykaIso3) Then
