@@ -530,7 +530,7 @@ go_label_2:
     Dim aktualnaHierarchia As E_HIERARCHIA_ADRESAROV = Me.HierarchiaAdresarov
 
     'prechádzaj na vyšší adresár
-    Do While aktualnaHierarchia > 0
+    Do While aktualnaHierarchia > E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeHlavnyAdresar
       aktualnaHierarchia = CType(aktualnaHierarchia - 1, E_HIERARCHIA_ADRESAROV)
       Dim fullDirNameVyssi As String = Me.GenerujNazovAdresara(dd, aktualnaHierarchia, False)
 
@@ -628,7 +628,7 @@ go_label_2:
 
     Dim aktualnaHierarchia As E_HIERARCHIA_ADRESAROV = Me.HierarchiaAdresarov
 
-    Do While aktualnaHierarchia > 0
+    Do While aktualnaHierarchia > E_HIERARCHIA_ADRESAROV.NajnizsiAdresarJeHlavnyAdresar
       aktualnaHierarchia = CType(aktualnaHierarchia - 1, E_HIERARCHIA_ADRESAROV)
       Dim fullDirNameVyssi As String = Me.GenerujNazovAdresara(dd, aktualnaHierarchia, False)
 
