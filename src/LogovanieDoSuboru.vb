@@ -468,8 +468,7 @@ go_label_koniec_suboru:
         ' returned as local time. Any mismatch, Nothing included, throws
         ' NekorektnyFormatNazvuSuboruException.
         If DateTime.TryParseExact(fname, Me.FormatDatumuCasuVNazveSuboru, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal, result) Then
-          result = result.ToLocalTime()
-          Return result
+          Return result.ToLocalTime()
         End If
       End If
     End If
@@ -700,8 +699,7 @@ go_label_2:
   ''' </summary>
   Public Function NajdiNajstarsiSubor() As String
 
-    Dim dd As DateTime = DateTime.MinValue
-    Return Me.NajdiNasledujuciSubor(dd.AddYears(1))
+    Return Me.NajdiNasledujuciSubor(DateTime.MinValue.AddYears(1))
 
   End Function
 
@@ -710,8 +708,7 @@ go_label_2:
   ''' </summary>
   Public Function NajdiNajnovsiSubor() As String
 
-    Dim dd As DateTime = DateTime.MaxValue
-    Return Me.NajdiPredchadzajuciSubor(dd.AddYears(-1))
+    Return Me.NajdiPredchadzajuciSubor(DateTime.MaxValue.AddYears(-1))
 
   End Function
 

@@ -135,8 +135,7 @@ Module LokalizaciaBase
         Dim preklad As String = PripravPrekladBezNahradenychUdajov(original)
         If String.IsNullOrEmpty(preklad) Then Return String.Empty
 
-        Dim nahradeny As String = NahradHodnotyVPreklade(preklad, hodnotyNaNahradenie)
-        Return nahradeny
+        Return NahradHodnotyVPreklade(preklad, hodnotyNaNahradenie)
     End Function
 
 
@@ -159,7 +158,7 @@ Module LokalizaciaBase
         Dim kulturyJazykov = ZistiZoznamPodporovanychJazykovVLokalizacnomSuboreIso3()
         ' If several neutral cultures share the code, the first one enumerated is used.
         Dim kulturaThreadu As CultureInfo = (From ii As CultureInfo In
-                                                (CultureInfo.GetCultures(CultureTypes.NeutralCultures)).ToList()
+                                                CultureInfo.GetCultures(CultureTypes.NeutralCultures)
                                              Where kulturyJazykov.Contains(ii.ThreeLetterISOLanguageName)
                                              Where ii.ThreeLetterISOLanguageName = iso3KodJazyka).FirstOrDefault()
 
